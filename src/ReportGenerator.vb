@@ -64,12 +64,18 @@ Public Class ReportGenerator
 		End Get
 	End Property
 
-	Public Sub New(ByVal theReportFormatter As ReportFormatter, ByVal eqCurve As DataTable, ByVal instruments As DataTable, ByVal ruTable As DataTable, ByVal ddTable As DataTable, ByVal settingsTable As DataTable)
+	''' <summary>
+	''' trades and positions are the trades and open-positions tables; without them every trade
+	''' figure is 0.
+	''' </summary>
+	Public Sub New(ByVal theReportFormatter As ReportFormatter, ByVal eqCurve As DataTable, ByVal instruments As DataTable, ByVal ruTable As DataTable, ByVal ddTable As DataTable, ByVal settingsTable As DataTable, Optional ByVal trades As DataTable = Nothing, Optional ByVal positions As DataTable = Nothing)
 		If IsNothing(settingsTable) OrElse settingsTable.Rows.Count = 0 Then
 			Throw New System.ArgumentException("settingsTable argument is Null or empty")
 		End If
 		Me.mReportFormatter = theReportFormatter
 		Me.mdtEqCurve = eqCurve
+		' ReportInstruments reads Trades when it is built, so the trades come first.
+		mTrades = New ReportTrades(trades, positions)
 		mInstruments = New ReportInstruments(instruments, Me)
 		' The settings table must be set before ReportPeriodic is built below, since
 		' InitialCapital, RiskFreeRate and SharpePeriod read it.
@@ -82,8 +88,9 @@ Public Class ReportGenerator
 	''' Unlike the other constructor, this one does not check settingsTable; later setting reads
 	''' need it to be non-null.
 	''' </summary>
-	Public Sub New(ByVal theReportFormatter As ReportFormatter, ByVal perRes As ReportPeriodic, ByVal instruments As DataTable, ByVal settingsTable As DataTable)
+	Public Sub New(ByVal theReportFormatter As ReportFormatter, ByVal perRes As ReportPeriodic, ByVal instruments As DataTable, ByVal settingsTable As DataTable, Optional ByVal trades As DataTable = Nothing, Optional ByVal positions As DataTable = Nothing)
 		Me.mReportFormatter = theReportFormatter
+		mTrades = New ReportTrades(trades, positions)
 		mInstruments = New ReportInstruments(instruments, Me)
 		mSettingsTable = settingsTable
 		mPeriodicResults = perRes

@@ -798,7 +798,7 @@ Public Class ReportInstruments
             Public ReadOnly Property StdDevTotalEfficiency() As Double
                 Get
                     If Not Values.Contains(ResultValue.StdDevTotalEfficiency) Then
-                        Values.Add(ResultValue.StdDevTotalEfficiency, Trades.CalcStdDevTotalEfficiency(-1))
+                        Values.Add(ResultValue.StdDevTotalEfficiency, Trades.CalcStdDevTotalEfficiency(InstrumentId))
                     End If
                     Return CDbl(Values(ResultValue.StdDevTotalEfficiency))
                 End Get
@@ -807,7 +807,7 @@ Public Class ReportInstruments
             Public ReadOnly Property StdDevEntryEfficiency() As Double
                 Get
                     If Not Values.Contains(ResultValue.StdDevEntryEfficiency) Then
-                        Values.Add(ResultValue.StdDevEntryEfficiency, Trades.CalcStdDevEntryEfficiency(-1))
+                        Values.Add(ResultValue.StdDevEntryEfficiency, Trades.CalcStdDevEntryEfficiency(InstrumentId))
                     End If
                     Return CDbl(Values(ResultValue.StdDevEntryEfficiency))
                 End Get
@@ -816,7 +816,7 @@ Public Class ReportInstruments
             Public ReadOnly Property StdDevExitEfficiency() As Double
                 Get
                     If Not Values.Contains(ResultValue.StdDevExitEfficiency) Then
-                        Values.Add(ResultValue.StdDevExitEfficiency, Trades.CalcStdDevExitEfficiency(-1))
+                        Values.Add(ResultValue.StdDevExitEfficiency, Trades.CalcStdDevExitEfficiency(InstrumentId))
                     End If
                     Return CDbl(Values(ResultValue.StdDevExitEfficiency))
                 End Get
