@@ -2898,7 +2898,7 @@ Public Class ReportPeriodic
                     String.Empty)
         strdate = If(mPR.BestTwelveMonthReturnStart > DateTime.MinValue, String.Format(pmResources.Properties.Resources.STR_REPORT_PERIOD_STARTING_DATE, mFormatter.Format(mPR.BestTwelveMonthReturnStart, "")), String.Empty)
         strpct = If(mPR.BestTwelveMonthReturnPctStart > DateTime.MinValue, String.Format(pmResources.Properties.Resources.STR_REPORT_PERIOD_STARTING_DATE, mFormatter.Format(mPR.BestTwelveMonthReturnPctStart, "")), String.Empty)
-        strpctfixed = If(bDisplayApr, String.Format(pmResources.Properties.Resources.STR_REPORT_PERIOD_STARTING_DATE, mPR.BestTwelveMonthFixedReturnPctStart.ToShortDateString), String.Empty)
+        strpctfixed = If(bDisplayApr AndAlso (mPR.BestTwelveMonthFixedReturnPctStart > DateTime.MinValue), String.Format(pmResources.Properties.Resources.STR_REPORT_PERIOD_STARTING_DATE, mFormatter.Format(mPR.BestTwelveMonthFixedReturnPctStart, "")), String.Empty)
         AddDataRow(dtEqCurve, String.Empty, strdate, strpct, strpctfixed, String.Empty)
 
         AddDataRow(dtEqCurve, pmResources.Properties.Resources.STR_REPORT_WORST_12MONTH_PERIOD, mFormatter.FormatCurrency(mPR.WorstTwelveMonthReturn, ""), _
