@@ -3,12 +3,12 @@ Public Class ExampleTests
 	<Fact>
 	Public Sub ExamplePrintsTheReportsOfTheSampleDataSet()
 		Dim output As New IO.StringWriter
-		Dim console As IO.TextWriter = System.Console.Out
-		System.Console.SetOut(output)
+		Dim saved As IO.TextWriter = Console.Out
+		Console.SetOut(output)
 		Try
 			Assert.Equal(0, Example.Example.Main({IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "sample.xml")}))
 		Finally
-			System.Console.SetOut(console)
+			Console.SetOut(saved)
 		End Try
 
 		Dim text As String = output.ToString()
