@@ -288,6 +288,14 @@ Public Class ReportPeriodic
                     PeriodValues(type) = StdDevPeriodicPctReturn(pmStruct.Data.PeriodType.Monthly)
                 Case PeriodResultType.StdDevWeeklyReturnPct
                     PeriodValues(type) = StdDevPeriodicPctReturn(pmStruct.Data.PeriodType.Weekly)
+                Case PeriodResultType.StdDevAnnualFixedReturnPct
+                    PeriodValues(type) = StdDevPeriodicFixedPctReturn(pmStruct.Data.PeriodType.Annual)
+                Case PeriodResultType.StdDevDailyFixedReturnPct
+                    PeriodValues(type) = StdDevPeriodicFixedPctReturn(pmStruct.Data.PeriodType.Daily)
+                Case PeriodResultType.StdDevMonthlyFixedReturnPct
+                    PeriodValues(type) = StdDevPeriodicFixedPctReturn(pmStruct.Data.PeriodType.Monthly)
+                Case PeriodResultType.StdDevWeeklyFixedReturnPct
+                    PeriodValues(type) = StdDevPeriodicFixedPctReturn(pmStruct.Data.PeriodType.Weekly)
                 Case PeriodResultType.PctDaysProfitable
                     PeriodValues(type) = PctPeriodsProfitable(pmStruct.Data.PeriodType.Daily)
                 Case PeriodResultType.PctMonthsProfitable
@@ -605,13 +613,14 @@ Public Class ReportPeriodic
 
     ''' <summary>
     ''' Runs the full calculation once and returns the filled result. mEQ must not be Nothing. An
-    ''' empty mEQ returns the result unchanged. Profitability counts and run-up/drawdown sums are
-    ''' added into mPR and never reset, so a second call on the same instance adds to the first.
+    ''' empty mEQ returns the result unchanged. mPR is reset first, so a second call on the same
+    ''' instance gives the same result as the first.
     ''' </summary>
     Public Function CalculatePeriodReturnData() As pmStruct.pmData.PeriodResult
         If mEQ.Length = 0 Then
             Return mPR
         End If
+        mPR = Nothing
 
         Dim bWriteDebugInfo As Boolean = WriteTTestDebugInfo()
         Dim vals = New List(Of String)
@@ -1402,9 +1411,9 @@ Public Class ReportPeriodic
                         mPR.RRR = CalcRRR("Annual", mAnnualData, initCap, bWriteDebugInfo)
                         mPR.SharpeRatio = CalcSharpeRatioOldVersion(mPR.StdDevAnnualReturnPct, mPR.AverageAnnualReturnPct, annualRiskFreeRate / (100.0R), bWriteDebugInfo)
                 End Select
-                ' The annualized Sharpe always uses the annual dollar average and dollar standard
+                ' The annualized Sharpe always uses the annual percent average and standard
                 ' deviation, whatever period was chosen, and both tables always show it.
-                mPR.AnnualizedSharpeRatio = CalcSharpeRatioOldVersion(mPR.StdDevAnnualReturn, mPR.AverageAnnualReturn, annualRiskFreeRate / (100.0R), False)
+                mPR.AnnualizedSharpeRatio = CalcSharpeRatioOldVersion(mPR.StdDevAnnualReturnPct, mPR.AverageAnnualReturnPct, annualRiskFreeRate / (100.0R), False)
 
                 If bWriteDebugInfo Then
 
@@ -1720,11 +1729,11 @@ Public Class ReportPeriodic
 
     ''' <summary>
     ''' Longest time from drawdown start to recovery. The loop stops before the last entry, and with
-    ''' fewer than two entries TimeSpan.MinValue is returned.
+    ''' fewer than two entries TimeSpan.Zero is returned.
     ''' </summary>
     Private Function CalcMaxTimeToNewPeak() As TimeSpan
 
-        Dim nt = TimeSpan.MinValue
+        Dim nt = TimeSpan.Zero
 
         For i = 0 To mDD.Length - 2
             Dim t = mDD(i).TimeToNewPeak
@@ -2700,7 +2709,8 @@ Public Class ReportPeriodic
             mFormatter.Format(mPR.BestTwelveMonthReturnStart, ""), String.Empty)
         strpct = If(mPR.BestTwelveMonthReturnPctStart > DateTime.MinValue, _
             mFormatter.Format(mPR.BestTwelveMonthReturnPctStart, ""), String.Empty)
-        strpctfixed = If(bDisplayApr, mFormatter.Format(mPR.BestTwelveMonthFixedReturnPctStart, ""), String.Empty)
+        strpctfixed = If(bDisplayApr AndAlso (mPR.BestTwelveMonthFixedReturnPctStart > DateTime.MinValue), _
+            mFormatter.Format(mPR.BestTwelveMonthFixedReturnPctStart, ""), String.Empty)
         AddDataRow(dtEqCurve, 130, strdate, strpct, strpctfixed, String.Empty)
 
         strdate = mFormatter.FormatCurrency(mPR.BestTwelveMonthReturn, "")
@@ -3026,6 +3036,8 @@ Public Class ReportPeriodic
             End If
         Catch ex As Exception
             'do nothing
+        Finally
+            If regKey IsNot Nothing Then regKey.Close()
         End Try
     End Function
 

@@ -338,7 +338,7 @@ Public Class ReportTrades
 		Dim netBars As Double = 0D
 		Dim Count As Integer = 0
 
-		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
+		For Each i As Integer In TradeIndicesToCount(tradeTyp, InstrumentId)
 			Dim trd As Trade = Me(i)
 
 			netBars += trd.BarsInTrade
@@ -356,8 +356,8 @@ Public Class ReportTrades
 		Dim Count As Integer = 0
 		Dim totTime As New TimeSpan(0)
 
-		' Unlike the other averages, this one honours tradeTyp, so wins or losses can be
-		' averaged alone.
+		' Like the average bars, this one honours tradeTyp, so wins or losses can be averaged
+		' alone.
 		For Each i As Integer In TradeIndicesToCount(tradeTyp, InstrumentID)
 			Dim trd As Trade = Me(i)
 			totTime = totTime.Add(trd.TimeInTrade)
@@ -1128,6 +1128,7 @@ Public Class ReportTrades
 			mExitEfficiency = trd.ExitEfficiency
 			mMoneyMgmtInfo = trd.MoneyManagement
 			mPrice = trd.Price
+			mQuantity = trd.Quantity
 			mSymbol = trd.Symbol
 			mStrategy = trd.Strategy
 			mSubStrategy = trd.SubStrategy

@@ -42,6 +42,7 @@ Public Class EquityTests
 		Assert.Equal(0.01, CDbl(per.PeriodBasedResult(PRT.AverageMonthlyFixedReturnPct)), 12)
 		' Deviations from 1000: -1000, 1000, 1000, -4000, 3000 and nine zeros.
 		Assert.Equal(Math.Sqrt(28000000.0 / 13), CDbl(per.PeriodBasedResult(PRT.StdDevMonthlyReturn)), 9)
+		Assert.Equal(Math.Sqrt(28000000.0 / 13) / 100000, CDbl(per.PeriodBasedResult(PRT.StdDevMonthlyFixedReturnPct)), 12)
 		Assert.Equal(12.0 / 14, CDbl(per.PeriodBasedResult(PRT.PctMonthsProfitable)), 12)
 		Assert.Equal(7000.0, CDbl(per.PeriodBasedResult(PRT.AverageAnnualReturn)), 9)
 		Assert.Equal(1.0, CDbl(per.PeriodBasedResult(PRT.PctYearsProfitable)))
@@ -137,6 +138,8 @@ Public Class EquityTests
 		Assert.Equal(result.KRatio, per.PeriodBasedResult(PRT.KRatio))
 		' 1.08 over four years against a retracement of 2000 / 104000 in two of the four years.
 		Assert.Equal((1.08 ^ 0.25 - 1) / (2 * (2000.0 / 104000) / 4), result.RRR, 9)
+		' With the Sharpe period annual, the annualized ratio is the same percent-based figure.
+		Assert.Equal(result.SharpeRatio, result.AnnualizedSharpeRatio, 12)
 
 		Dim gen As New ReportGenerator(TestData.Formatter(), per, TestData.Instruments(), TestData.Settings("100000", "0", "Annual"))
 		Dim tbl As DataTable = gen.MakePeriodTable(PeriodType.Annual)

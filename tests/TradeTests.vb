@@ -27,8 +27,11 @@ Public Class TradeTests
 		Assert.Equal(700.0, es.Results.NetProfit)
 		Assert.Equal(3, es.Results.NumTrades)
 		Assert.Equal(250.0, es.Results.OpenPosProfit)
-		' Efficiencies 0.6, 0.4 and 0.8 of ES alone, not 0.2 for all five trades.
+		' Efficiencies 0.6, 0.4 and 0.8 of ES alone, not 0.2 for all five trades; entry and exit
+		' are 0.1 and 0.2 above them.
 		Assert.Equal(Math.Sqrt(0.08 / 3), es.Results.StdDevTotalEfficiency, 12)
+		Assert.Equal(Math.Sqrt(0.08 / 3), es.Results.StdDevEntryEfficiency, 12)
+		Assert.Equal(Math.Sqrt(0.08 / 3), es.Results.StdDevExitEfficiency, 12)
 	End Sub
 
 	<Fact>
@@ -42,6 +45,9 @@ Public Class TradeTests
 		Assert.Equal(-100.0, trades.CalcSelectNetProfit(50, 0))
 		Assert.Equal(7.0, trades.CalcTotalUnitsTraded())
 		Assert.Equal(3.0, trades.CalcAverageTradeBars())
+		' The ES wins took 3 and 4 bars, its loss 1.
+		Assert.Equal(3.5, trades.CalcAverageTradeBars(1, ReportTrades.TradeTypeWinLose.Win))
+		Assert.Equal(-2.0, New ReportTrades.Trade(TestData.Trades().Rows(3)).Quantity)
 
 		Dim runups = trades.CalcTradeRunups()
 		Assert.Equal(700.0, runups.Max)
