@@ -2623,78 +2623,78 @@ Public Class ReportPeriodic
         Dim bDisplayApr As Boolean = mInitialCapital <> 0.0R
 
         '------Return Analysis - Annual Returns---------------------------------------
-        AddTitleRow(dtEqCurve, 100, 5)
+        AddTitleRow(dtEqCurve, ID_REPORT_RETURN_ANALYSIS, 5)
         AddTitleRow(dtEqCurve, pmResources.Properties.Resources.STR_REPORT_ANNUAL_RETURNS, 5)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AverageAnnualReturn, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AverageAnnualReturn, ""), _
                     mFormatter.FormatPercentage(mPR.AverageAnnualReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.AverageAnnualFixedReturnPct, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.FormatCurrency(mPR.StdDevAnnualReturn, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.FormatCurrency(mPR.StdDevAnnualReturn, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevAnnualReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevAnnualFixedReturnPct, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 104, mFormatter.Format(mPR.AnnualizedSharpeRatio, 4, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_ANNUALIZED_SHARPE_RATIO, mFormatter.Format(mPR.AnnualizedSharpeRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
         ' Sharpe, K-ratio and RRR rows appear only in the section that matches the chosen Sharpe
         ' period. The annual section shows the annualized Sharpe instead.
         If mSharpePeriodType = pmStruct.Data.PeriodType.Annual Then
-            AddDataRow(dtEqCurve, 105, mFormatter.Format(mPR.KRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_KRATIO, mFormatter.Format(mPR.KRatio, 4, ""), _
                       String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 106, mFormatter.Format(mPR.RRR, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_RETURN_RETRACEMENT_RATIO, mFormatter.Format(mPR.RRR, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
         End If
         '----Return Analysis - Monthly Returns-----------------------------------------------------
-        AddTitleRow(dtEqCurve, 107, 5)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AverageMonthlyReturn, ""), _
+        AddTitleRow(dtEqCurve, ID_REPORT_MONTHLY_RETURNS, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AverageMonthlyReturn, ""), _
                     mFormatter.FormatPercentage(mPR.AverageMonthlyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.AverageMonthlyFixedReturnPct, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.Format(mPR.StdDevMonthlyReturn, 4, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.Format(mPR.StdDevMonthlyReturn, 4, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevMonthlyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevMonthlyFixedReturnPct, ""), _
                     String.Empty)
         If mSharpePeriodType = pmStruct.Data.PeriodType.Monthly Then
-            AddDataRow(dtEqCurve, 109, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_SHARPE_RATIO, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 105, mFormatter.Format(mPR.KRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_KRATIO, mFormatter.Format(mPR.KRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 106, mFormatter.Format(mPR.RRR, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_RETURN_RETRACEMENT_RATIO, mFormatter.Format(mPR.RRR, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
         End If
         '----Return Analysis - Weekly Returns-----------------------------------------------------
-        AddTitleRow(dtEqCurve, 108, 5)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AverageWeeklyReturn, ""), _
+        AddTitleRow(dtEqCurve, ID_REPORT_WEEKLY_RETURNS, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AverageWeeklyReturn, ""), _
                     mFormatter.FormatPercentage(mPR.AverageWeeklyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.AverageWeeklyFixedReturnPct, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.Format(mPR.StdDevWeeklyReturn, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.Format(mPR.StdDevWeeklyReturn, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevWeeklyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevWeeklyFixedReturnPct, ""), _
                     String.Empty)
         If mSharpePeriodType = pmStruct.Data.PeriodType.Weekly Then
-            AddDataRow(dtEqCurve, 109, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_SHARPE_RATIO, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 105, mFormatter.Format(mPR.KRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_KRATIO, mFormatter.Format(mPR.KRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 106, mFormatter.Format(mPR.RRR, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_RETURN_RETRACEMENT_RATIO, mFormatter.Format(mPR.RRR, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
         End If
         '----Return Analysis - Daily Returns-----------------------------------------------------
-        AddTitleRow(dtEqCurve, 111, 5)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AverageDailyReturn, ""), _
+        AddTitleRow(dtEqCurve, ID_REPORT_DAILY_RETURNS, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AverageDailyReturn, ""), _
                     mFormatter.FormatPercentage(mPR.AverageDailyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.AverageDailyFixedReturnPct, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.Format(mPR.StdDevDailyReturn, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.Format(mPR.StdDevDailyReturn, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevDailyReturnPct, ""), _
                     mFormatter.FormatPercentage(mPR.StdDevDailyFixedReturnPct, ""), _
                     String.Empty)
         If mSharpePeriodType = pmStruct.Data.PeriodType.Daily Then
-            AddDataRow(dtEqCurve, 109, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_SHARPE_RATIO, mFormatter.Format(mPR.SharpeRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 105, mFormatter.Format(mPR.KRatio, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_KRATIO, mFormatter.Format(mPR.KRatio, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
-            AddDataRow(dtEqCurve, 106, mFormatter.Format(mPR.RRR, 4, ""), _
+            AddDataRow(dtEqCurve, ID_REPORT_RETURN_RETRACEMENT_RATIO, mFormatter.Format(mPR.RRR, 4, ""), _
                     String.Empty, String.Empty, String.Empty)
         End If
 
@@ -2702,7 +2702,7 @@ Public Class ReportPeriodic
         Dim strdate As String
         Dim strpct As String
         Dim strpctfixed As String
-        AddTitleRow(dtEqCurve, 115, 5)
+        AddTitleRow(dtEqCurve, ID_REPORT_BLANK_CELL, 5)
 
         ' A date still at DateTime.MinValue was never set and is shown blank.
         strdate = If(mPR.BestTwelveMonthReturnStart > DateTime.MinValue, _
@@ -2711,7 +2711,7 @@ Public Class ReportPeriodic
             mFormatter.Format(mPR.BestTwelveMonthReturnPctStart, ""), String.Empty)
         strpctfixed = If(bDisplayApr AndAlso (mPR.BestTwelveMonthFixedReturnPctStart > DateTime.MinValue), _
             mFormatter.Format(mPR.BestTwelveMonthFixedReturnPctStart, ""), String.Empty)
-        AddDataRow(dtEqCurve, 130, strdate, strpct, strpctfixed, String.Empty)
+        AddDataRow(dtEqCurve, ID_REPORT_BEST_12MONTH_PERIOD_WITH_START_DATE, strdate, strpct, strpctfixed, String.Empty)
 
         strdate = mFormatter.FormatCurrency(mPR.BestTwelveMonthReturn, "")
         strpct = mFormatter.FormatPercentage(mPR.BestTwelveMonthReturnPct, "")
@@ -2724,7 +2724,7 @@ Public Class ReportPeriodic
             mFormatter.Format(mPR.WorstTwelveMonthReturnPctStart, ""), String.Empty)
         strpctfixed = If(bDisplayApr AndAlso (mPR.WorstTwelveMonthFixedReturnPctStart > DateTime.MinValue), _
             mFormatter.Format(mPR.WorstTwelveMonthFixedReturnPctStart, ""), String.Empty)
-        AddDataRow(dtEqCurve, 131, strdate, strpct, strpctfixed, String.Empty)
+        AddDataRow(dtEqCurve, ID_REPORT_WORST_12MONTH_PERIOD_WITH_START_DATE, strdate, strpct, strpctfixed, String.Empty)
 
         strdate = mFormatter.FormatCurrency(mPR.WorstTwelveMonthReturn, "")
         strpct = mFormatter.FormatPercentage(mPR.WorstTwelveMonthReturnPct, "")
@@ -2732,77 +2732,77 @@ Public Class ReportPeriodic
         AddDataRow(dtEqCurve, String.Empty, strdate, strpct, strpctfixed, String.Empty)
 
         '------Equity Analysis - Equity Drawdown--------------------------------------
-        AddTitleRow(dtEqCurve, 115, 5)
-        AddTitleRow(dtEqCurve, 116, 5)
-        AddTitleRow(dtEqCurve, 117, 5)
-        AddDataRow(dtEqCurve, 118, mFormatter.FormatCurrency(mPR.MaxEquityDrawdown, ""), _
+        AddTitleRow(dtEqCurve, ID_REPORT_BLANK_CELL, 5)
+        AddTitleRow(dtEqCurve, ID_REPORT_EQUITY_ANALYSIS, 5)
+        AddTitleRow(dtEqCurve, ID_REPORT_EQUITY_DROPDOWN, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_MAXIMUM, mFormatter.FormatCurrency(mPR.MaxEquityDrawdown, ""), _
                 mFormatter.FormatPercentage(mPR.MaxEquityPctDrawdown, ""), _
                 If(bDisplayApr, mFormatter.FormatPercentage(mPR.MaxFixedEquityPctDrawdown, ""), String.Empty), _
                 String.Empty)
-        AddDataRow(dtEqCurve, 119, If(mPR.MaxEquityDrawdownDate > DateTime.MinValue, mFormatter.Format(mPR.MaxEquityDrawdownDate, ""), String.Empty), _
+        AddDataRow(dtEqCurve, ID_REPORT_MAXIMUM_DRAWDOWN_DATE, If(mPR.MaxEquityDrawdownDate > DateTime.MinValue, mFormatter.Format(mPR.MaxEquityDrawdownDate, ""), String.Empty), _
                     If(mPR.MaxEquityPctDrawdownDate > DateTime.MinValue, mFormatter.Format(mPR.MaxEquityPctDrawdownDate, ""), String.Empty), _
                     If(bDisplayApr AndAlso (mPR.MaxFixedEquityPctDrawdownDate > DateTime.MinValue), _
                     mFormatter.Format(mPR.MaxFixedEquityPctDrawdownDate, ""), String.Empty), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AvgEquityDrawdown, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AvgEquityDrawdown, ""), _
                     mFormatter.FormatPercentage(mPR.AvgEquityPctDrawdown, ""), _
                     mFormatter.FormatPercentage(mPR.AvgFixedEquityPctDrawdown, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.Format(mPR.StdDevEquityDrawdown, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.Format(mPR.StdDevEquityDrawdown, ""), _
                    mFormatter.FormatPercentage(mPR.StdDevEquityPctDrawdown, ""), _
                    mFormatter.FormatPercentage(mPR.StdDevFixedEquityPctDrawdown, ""), _
                    String.Empty)
 
         '------Equity Analysis - Equity Runup--------------------------------------
-        AddTitleRow(dtEqCurve, 120, 5)
-        AddDataRow(dtEqCurve, 118, mFormatter.FormatCurrency(mPR.MaxEquityRunup, ""), _
+        AddTitleRow(dtEqCurve, ID_REPORT_EQUITY_RUNUP, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_MAXIMUM, mFormatter.FormatCurrency(mPR.MaxEquityRunup, ""), _
                     mFormatter.FormatPercentage(mPR.MaxEquityPctRunup, ""), _
                     If(bDisplayApr, mFormatter.FormatPercentage(mPR.MaxFixedEquityPctRunup, ""), String.Empty), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 121, If(mPR.MaxEquityRunupDate > DateTime.MinValue, mPR.MaxEquityRunupDate.ToShortDateString, String.Empty), _
+        AddDataRow(dtEqCurve, ID_REPORT_MAXIMUM_RUNUP_DATE, If(mPR.MaxEquityRunupDate > DateTime.MinValue, mPR.MaxEquityRunupDate.ToShortDateString, String.Empty), _
                     If(mPR.MaxEquityPctRunupDate > DateTime.MinValue, mPR.MaxEquityPctRunupDate.ToShortDateString, String.Empty), _
                     If(bDisplayApr AndAlso (mPR.MaxFixedEquityPctRunupDate > DateTime.MinValue), mPR.MaxFixedEquityPctRunupDate.ToShortDateString, String.Empty), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 102, mFormatter.FormatCurrency(mPR.AvgEquityRunup, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE, mFormatter.FormatCurrency(mPR.AvgEquityRunup, ""), _
                     mFormatter.FormatPercentage(mPR.AvgEquityPctRunup, ""), _
                     mFormatter.FormatPercentage(mPR.AvgFixedEquityPctRunup, ""), _
                     String.Empty)
-        AddDataRow(dtEqCurve, 103, mFormatter.Format(mPR.StdDevEquityRunup, ""), _
+        AddDataRow(dtEqCurve, ID_REPORT_STANDARD_DEVIATION, mFormatter.Format(mPR.StdDevEquityRunup, ""), _
                    mFormatter.FormatPercentage(mPR.StdDevEquityPctRunup, ""), _
                    mFormatter.FormatPercentage(mPR.StdDevFixedEquityPctRunup, ""), _
                    String.Empty)
 
         '-------New recovery data
         '------Equity Analysis - Average Time To Recovery--------------------------------------
-        AddDataRow(dtEqCurve, 122, Convert.ToString(Convert.ToInt32(mPR.AverageTimeToRecovery.TotalDays)), _
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE_TIME_TO_RECOVERY_DAYS, Convert.ToString(Convert.ToInt32(mPR.AverageTimeToRecovery.TotalDays)), _
                    String.Empty, String.Empty, String.Empty)
 
         'Average Time Between Equity Peaks
-        AddDataRow(dtEqCurve, 123, Convert.ToString(Convert.ToInt32(mPR.AverageTimeBetweenEquityPeaks.TotalDays)), _
+        AddDataRow(dtEqCurve, ID_REPORT_AVERAGE_TIME_BETWEEN_EQUITY_PEAKS_DAYS, Convert.ToString(Convert.ToInt32(mPR.AverageTimeBetweenEquityPeaks.TotalDays)), _
                    String.Empty, String.Empty, String.Empty)
 
         'Longest Time Between Equity Peaks
-        AddDataRow(dtEqCurve, 132, Convert.ToString(Convert.ToInt32(mPR.LongestTimeBetweenEquityPeaks.TotalDays)), _
+        AddDataRow(dtEqCurve, ID_REPORT_LONGEST_TIME_BETWEEN_EQUITY_PEAKS_DAYS, Convert.ToString(Convert.ToInt32(mPR.LongestTimeBetweenEquityPeaks.TotalDays)), _
                    String.Empty, String.Empty, String.Empty)
 
         '------Equity Analysis - Percent periods traded profitably--------------------------
-        AddTitleRow(dtEqCurve, 115, 5)
-        AddDataRow(dtEqCurve, 124, String.Empty, _
+        AddTitleRow(dtEqCurve, ID_REPORT_BLANK_CELL, 5)
+        AddDataRow(dtEqCurve, ID_REPORT_PERCENT_YEARS_PROFITABLE, String.Empty, _
                     mFormatter.FormatPercentage(mPR.PctYearsProfitable, ""), _
                     String.Empty, String.Empty)
-        AddDataRow(dtEqCurve, 125, String.Empty, _
+        AddDataRow(dtEqCurve, ID_REPORT_PERCENT_MONTH_PROFITABLE, String.Empty, _
                     mFormatter.FormatPercentage(mPR.PctMonthsProfitable, ""), _
                     String.Empty, String.Empty)
-        AddDataRow(dtEqCurve, 126, String.Empty, _
+        AddDataRow(dtEqCurve, ID_REPORT_PERCENT_WEEKS_PROFITABLE, String.Empty, _
                     mFormatter.FormatPercentage(mPR.PctWeeksProfitable, ""), _
                     String.Empty, String.Empty)
-        AddDataRow(dtEqCurve, 127, String.Empty, _
+        AddDataRow(dtEqCurve, ID_REPORT_PERCENT_DAYS_PROFITABLE, String.Empty, _
                     mFormatter.FormatPercentage(mPR.PctDaysProfitable, ""), _
                     String.Empty, String.Empty)
-        AddDataRow(dtEqCurve, 128, String.Empty, _
+        AddDataRow(dtEqCurve, ID_REPORT_COMPOUNDED_ANNUAL_RETURN, String.Empty, _
                     mFormatter.FormatPercentage(mPR.CompoundAnnualReturn, ""), _
                     String.Empty, String.Empty)
-        AddDataRow(dtEqCurve, 129, String.Empty, _
+        AddDataRow(dtEqCurve, ID_REPORT_COMPOUNDED_MONTHLY_RETURN, String.Empty, _
                     mFormatter.FormatPercentage(mPR.CompoundMonthlyReturn, ""), _
                     String.Empty, String.Empty)
 
