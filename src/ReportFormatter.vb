@@ -186,7 +186,7 @@ Public NotInheritable Class ReportFormatter
 			Select Case Me.CurrencyCulture.NumberFormat.CurrencyNegativePattern
 				'({$n}), ({n$}),{($n)},{(n$)},{$-n},{n-$},{n$-},{$n-},{-n$},{-$n},{n-$}
 				'{$ -n},{$ n-},{n $-},{-n $},{-$ n},{n- $},{($ n)},{(n $)}
-				Case 0 : Return DirectCast("(" & sCurrencySymbol & sPriceString & ")", String)
+				Case 0 : Return "(" & sCurrencySymbol & sPriceString & ")"
 				Case 1 : Return Me.CurrencyCulture.NumberFormat.NegativeSign & sCurrencySymbol & sPriceString
 				Case 2 : Return sCurrencySymbol & Me.CurrencyCulture.NumberFormat.NegativeSign & sPriceString
 				Case 3 : Return sCurrencySymbol & sPriceString & Me.CurrencyCulture.NumberFormat.NegativeSign
@@ -265,7 +265,7 @@ Public NotInheritable Class ReportFormatter
 		If fracVal = 0 Then
 			out = String.Format("{0}{1}", sign, wholeVal)
 		Else
-			out = String.Format("{0}{1}'{2}.{3}", sign, wholeVal, fracVal.ToString(("00")), secondFracVal)
+			out = String.Format("{0}{1}'{2}.{3}", sign, wholeVal, fracVal.ToString("00"), secondFracVal)
 		End If
 		Return out
 	End Function

@@ -84,7 +84,6 @@ Public Class ReportPeriodic
         LongestTimeBetweenEquityPeaks   'periodly  Maximum duration between closed equity peaks
     End Enum
 
-    Private _MaxEquityDrawdown As Object
     ''' <summary>
     ''' These caches are filled on the first request for each key and never cleared. A result
     ''' requested before CalculatePeriodReturnData stays at its default value for the life of the
@@ -186,13 +185,6 @@ Public Class ReportPeriodic
 
 
     Private Property MaxEquityDrawdown As Object
-        Get
-            Return _MaxEquityDrawdown
-        End Get
-        Set(ByVal value As Object)
-            _MaxEquityDrawdown = value
-        End Set
-    End Property
 
     ''' <summary>
     ''' Builds mEQ from the equity table. AmtChg is read as a running total, and Change is its
@@ -227,9 +219,8 @@ Public Class ReportPeriodic
     ''' </summary>
     Public Function GetDateOrNothing(ByVal dr As DataRow, ByVal f As String) As DateTime
 
-        GetDateOrNothing = DateTime.MinValue
         If dr.Item(f).GetType Is GetType(DBNull) Then
-            Return GetDateOrNothing
+            Return DateTime.MinValue
         End If
 
         Try
@@ -623,7 +614,6 @@ Public Class ReportPeriodic
         mPR = Nothing
 
         Dim bWriteDebugInfo As Boolean = WriteTTestDebugInfo()
-        Dim vals = New List(Of String)
 
         ' This must run first, because the period lists it builds feed every step below.
         CalculatePeriodData(mEQ)
@@ -805,7 +795,6 @@ Public Class ReportPeriodic
             ' the next Monday is caught by the seven-day test. This test runs on its own after the
             ' calendar checks and compares against the previous bar's date.
             If date0.DayOfWeek < currDate.DayOfWeek Or (date0.Subtract(currDate).Days >= 7) Then
-                currDate.Subtract(New TimeSpan(currDate.DayOfWeek - 1, 0, 0))
                 '---record weekly info for easy lookup later
                 mWeeklyData.Add(New EquityPeriod(pmStruct.Data.PeriodType.Weekly, weeklyStart, currDate, weeklyChg, baseEquity,
                                                weeklyStartEquity, weeklyLow, bFirstWeekly, False))
@@ -1012,12 +1001,12 @@ Public Class ReportPeriodic
                             pmError.PexErrorLog.WriteTabbedData(vals, dailyEquityFile)
                         End If
                     Next
-                    mPR.AverageDailyReturn = sumPeriodReturns / CDbl(mPR.NumDays)
-                    mPR.AverageDailyReturnPct = sumPeriodPctReturns / CDbl(mPR.NumDays)
-                    mPR.AverageDailyFixedReturnPct = sumPeriodPctReturnsFixed / CDbl(mPR.NumDays)
+                    mPR.AverageDailyReturn = sumPeriodReturns / mPR.NumDays
+                    mPR.AverageDailyReturnPct = sumPeriodPctReturns / mPR.NumDays
+                    mPR.AverageDailyFixedReturnPct = sumPeriodPctReturnsFixed / mPR.NumDays
                     ' Converts the count to a fraction from 0 to 1. For example, 15 profitable
                     ' days out of 20 give 0.75.
-                    mPR.PctDaysProfitable = mPR.PctDaysProfitable / CDbl(mPR.NumDays)
+                    mPR.PctDaysProfitable = mPR.PctDaysProfitable / mPR.NumDays
                     ' The sum variables are reused to hold squared deviations, so they must be
                     ' zeroed here.
                     stdDevPeriodReturns = 0.0
@@ -1030,9 +1019,9 @@ Public Class ReportPeriodic
                     Next
                     ' This is the sample deviation. With a single period it computes 0 / 0, which
                     ' gives NaN without an exception.
-                    mPR.StdDevDailyReturn = System.Math.Sqrt(stdDevPeriodReturns / CDbl(mPR.NumDays - 1))
-                    mPR.StdDevDailyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / CDbl(mPR.NumDays - 1))
-                    mPR.StdDevDailyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / CDbl(mPR.NumDays - 1))
+                    mPR.StdDevDailyReturn = System.Math.Sqrt(stdDevPeriodReturns / (mPR.NumDays - 1))
+                    mPR.StdDevDailyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / (mPR.NumDays - 1))
+                    mPR.StdDevDailyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / (mPR.NumDays - 1))
 
                     If bWriteDebugInfo Then
                         vals.Clear()
@@ -1118,10 +1107,10 @@ Public Class ReportPeriodic
                             pmError.PexErrorLog.WriteTabbedData(vals, weeklyEquityFile)
                         End If
                     Next
-                    mPR.AverageWeeklyReturn = sumPeriodReturns / CDbl(mPR.NumWeeks)
-                    mPR.AverageWeeklyReturnPct = sumPeriodPctReturns / CDbl(mPR.NumWeeks)
-                    mPR.AverageWeeklyFixedReturnPct = sumPeriodPctReturnsFixed / CDbl(mPR.NumWeeks)
-                    mPR.PctWeeksProfitable = mPR.PctWeeksProfitable / CDbl(mPR.NumWeeks)
+                    mPR.AverageWeeklyReturn = sumPeriodReturns / mPR.NumWeeks
+                    mPR.AverageWeeklyReturnPct = sumPeriodPctReturns / mPR.NumWeeks
+                    mPR.AverageWeeklyFixedReturnPct = sumPeriodPctReturnsFixed / mPR.NumWeeks
+                    mPR.PctWeeksProfitable = mPR.PctWeeksProfitable / mPR.NumWeeks
                     stdDevPeriodReturns = 0.0
                     sumPeriodPctReturnsFixed = 0.0
                     sumPeriodPctReturns = 0.0
@@ -1130,9 +1119,9 @@ Public Class ReportPeriodic
                         sumPeriodPctReturns += System.Math.Pow(mWeeklyData(i).ProRatedPctChange - mPR.AverageWeeklyReturnPct, 2)
                         sumPeriodPctReturnsFixed += System.Math.Pow(mWeeklyData(i).ProRatedPctChangeFixed - mPR.AverageWeeklyFixedReturnPct, 2)
                     Next
-                    mPR.StdDevWeeklyReturn = System.Math.Sqrt(stdDevPeriodReturns / CDbl(mPR.NumWeeks - 1))
-                    mPR.StdDevWeeklyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / CDbl(mPR.NumWeeks - 1))
-                    mPR.StdDevWeeklyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / CDbl(mPR.NumWeeks - 1))
+                    mPR.StdDevWeeklyReturn = System.Math.Sqrt(stdDevPeriodReturns / (mPR.NumWeeks - 1))
+                    mPR.StdDevWeeklyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / (mPR.NumWeeks - 1))
+                    mPR.StdDevWeeklyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / (mPR.NumWeeks - 1))
 
                     If bWriteDebugInfo Then
                         vals.Clear()
@@ -1218,10 +1207,10 @@ Public Class ReportPeriodic
                             pmError.PexErrorLog.WriteTabbedData(vals, monthlyEquityFile)
                         End If
                     Next
-                    mPR.AverageMonthlyReturn = sumPeriodReturns / CDbl(mPR.NumMonths)
-                    mPR.AverageMonthlyReturnPct = sumPeriodPctReturns / CDbl(mPR.NumMonths)
-                    mPR.AverageMonthlyFixedReturnPct = sumPeriodPctReturnsFixed / CDbl(mPR.NumMonths)
-                    mPR.PctMonthsProfitable = mPR.PctMonthsProfitable / CDbl(mPR.NumMonths)
+                    mPR.AverageMonthlyReturn = sumPeriodReturns / mPR.NumMonths
+                    mPR.AverageMonthlyReturnPct = sumPeriodPctReturns / mPR.NumMonths
+                    mPR.AverageMonthlyFixedReturnPct = sumPeriodPctReturnsFixed / mPR.NumMonths
+                    mPR.PctMonthsProfitable = mPR.PctMonthsProfitable / mPR.NumMonths
                     stdDevPeriodReturns = 0.0
                     sumPeriodPctReturnsFixed = 0.0
                     sumPeriodPctReturns = 0.0
@@ -1230,9 +1219,9 @@ Public Class ReportPeriodic
                         sumPeriodPctReturns += System.Math.Pow(mMonthlyData(i).ProRatedPctChange - mPR.AverageMonthlyReturnPct, 2)
                         sumPeriodPctReturnsFixed += System.Math.Pow(mMonthlyData(i).ProRatedPctChangeFixed - mPR.AverageMonthlyFixedReturnPct, 2)
                     Next
-                    mPR.StdDevMonthlyReturn = System.Math.Sqrt(stdDevPeriodReturns / CDbl(mPR.NumMonths - 1))
-                    mPR.StdDevMonthlyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / CDbl(mPR.NumMonths - 1))
-                    mPR.StdDevMonthlyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / CDbl(mPR.NumMonths - 1))
+                    mPR.StdDevMonthlyReturn = System.Math.Sqrt(stdDevPeriodReturns / (mPR.NumMonths - 1))
+                    mPR.StdDevMonthlyReturnPct = System.Math.Sqrt(sumPeriodPctReturns / (mPR.NumMonths - 1))
+                    mPR.StdDevMonthlyFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / (mPR.NumMonths - 1))
 
                     If bWriteDebugInfo Then
                         vals.Clear()
@@ -1316,10 +1305,10 @@ Public Class ReportPeriodic
                             pmError.PexErrorLog.WriteTabbedData(vals, annuallyEquityFile)
                         End If
                     Next
-                    mPR.AverageAnnualReturn = sumPeriodReturns / CDbl(mPR.NumYears)
-                    mPR.AverageAnnualReturnPct = sumPeriodPctReturns / CDbl(mPR.NumYears)
-                    mPR.AverageAnnualFixedReturnPct = sumPeriodPctReturnsFixed / CDbl(mPR.NumYears)
-                    mPR.PctYearsProfitable = mPR.PctYearsProfitable / CDbl(mPR.NumYears)
+                    mPR.AverageAnnualReturn = sumPeriodReturns / mPR.NumYears
+                    mPR.AverageAnnualReturnPct = sumPeriodPctReturns / mPR.NumYears
+                    mPR.AverageAnnualFixedReturnPct = sumPeriodPctReturnsFixed / mPR.NumYears
+                    mPR.PctYearsProfitable = mPR.PctYearsProfitable / mPR.NumYears
                     stdDevPeriodReturns = 0.0
                     sumPeriodPctReturnsFixed = 0.0
                     sumPeriodPctReturns = 0.0
@@ -1329,9 +1318,9 @@ Public Class ReportPeriodic
                         sumPeriodPctReturnsFixed += System.Math.Pow(mAnnualData(i).ProRatedPctChangeFixed - mPR.AverageAnnualFixedReturnPct, 2)
                     Next
                     ' A single year of data gives NaN here, from 0 / 0.
-                    mPR.StdDevAnnualReturn = System.Math.Sqrt(stdDevPeriodReturns / CDbl(mPR.NumYears - 1))
-                    mPR.StdDevAnnualReturnPct = System.Math.Sqrt(sumPeriodPctReturns / CDbl(mPR.NumYears - 1))
-                    mPR.StdDevAnnualFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / CDbl(mPR.NumYears - 1))
+                    mPR.StdDevAnnualReturn = System.Math.Sqrt(stdDevPeriodReturns / (mPR.NumYears - 1))
+                    mPR.StdDevAnnualReturnPct = System.Math.Sqrt(sumPeriodPctReturns / (mPR.NumYears - 1))
+                    mPR.StdDevAnnualFixedReturnPct = System.Math.Sqrt(sumPeriodPctReturnsFixed / (mPR.NumYears - 1))
 
                     If bWriteDebugInfo Then
                         vals.Clear()
@@ -1686,9 +1675,9 @@ Public Class ReportPeriodic
             Try
                 'averages and standard deviations
                 If mDD.Length <> 0 Then
-                    mPR.AvgEquityDrawdown /= CDbl(mDD.Length)
-                    mPR.AvgEquityPctDrawdown /= CDbl(mDD.Length)
-                    mPR.AvgFixedEquityPctDrawdown /= CDbl(mDD.Length)
+                    mPR.AvgEquityDrawdown /= mDD.Length
+                    mPR.AvgEquityPctDrawdown /= mDD.Length
+                    mPR.AvgFixedEquityPctDrawdown /= mDD.Length
                 End If
             Catch ex As Exception
                 pmError.PexErrorLog.Write("Error CalculatePeriodData - Avg Drawdowns/Runups - " + ex.Message)
@@ -1705,9 +1694,9 @@ Public Class ReportPeriodic
                 ' With exactly one drawdown, the sum of squared deviations (0) is kept rather than
                 ' divided by zero. With none, the loops add nothing and the result is 0.
                 If mDD.Length <> 1 Then
-                    mPR.StdDevEquityDrawdown = System.Math.Sqrt(mPR.StdDevEquityDrawdown / CDbl(mDD.Length - 1))
-                    mPR.StdDevEquityPctDrawdown = System.Math.Sqrt(mPR.StdDevEquityPctDrawdown / CDbl(mDD.Length - 1))
-                    mPR.StdDevFixedEquityPctDrawdown = System.Math.Sqrt(mPR.StdDevFixedEquityPctDrawdown / CDbl(mDD.Length - 1))
+                    mPR.StdDevEquityDrawdown = System.Math.Sqrt(mPR.StdDevEquityDrawdown / (mDD.Length - 1))
+                    mPR.StdDevEquityPctDrawdown = System.Math.Sqrt(mPR.StdDevEquityPctDrawdown / (mDD.Length - 1))
+                    mPR.StdDevFixedEquityPctDrawdown = System.Math.Sqrt(mPR.StdDevFixedEquityPctDrawdown / (mDD.Length - 1))
                 End If
             Catch ex As Exception
                 pmError.PexErrorLog.Write("Error CalculatePeriodData - Drawdown/Runup StdDev - " + ex.Message)
@@ -1876,9 +1865,9 @@ Public Class ReportPeriodic
             Try
                 'averages and standard deviations
                 If mRU.Length <> 0 Then
-                    mPR.AvgEquityRunup /= CDbl(mRU.Length)
-                    mPR.AvgEquityPctRunup /= CDbl(mRU.Length)
-                    mPR.AvgFixedEquityPctRunup /= CDbl(mRU.Length)
+                    mPR.AvgEquityRunup /= mRU.Length
+                    mPR.AvgEquityPctRunup /= mRU.Length
+                    mPR.AvgFixedEquityPctRunup /= mRU.Length
                 End If
             Catch ex As Exception
                 pmError.PexErrorLog.Write("Error CalculatePeriodData - Avg Drawdowns/Runups - " + ex.Message)
@@ -1895,9 +1884,9 @@ Public Class ReportPeriodic
                 ' With exactly one run-up, the sum of squared deviations (0) is kept rather than
                 ' divided by zero.
                 If mRU.Length <> 1 Then
-                    mPR.StdDevEquityRunup = System.Math.Sqrt(mPR.StdDevEquityRunup / CDbl(mRU.Length - 1))
-                    mPR.StdDevEquityPctRunup = System.Math.Sqrt(mPR.StdDevEquityPctRunup / CDbl(mRU.Length - 1))
-                    mPR.StdDevFixedEquityPctRunup = System.Math.Sqrt(mPR.StdDevFixedEquityPctRunup / CDbl(mRU.Length - 1))
+                    mPR.StdDevEquityRunup = System.Math.Sqrt(mPR.StdDevEquityRunup / (mRU.Length - 1))
+                    mPR.StdDevEquityPctRunup = System.Math.Sqrt(mPR.StdDevEquityPctRunup / (mRU.Length - 1))
+                    mPR.StdDevFixedEquityPctRunup = System.Math.Sqrt(mPR.StdDevFixedEquityPctRunup / (mRU.Length - 1))
                 End If
             Catch ex As Exception
                 pmError.PexErrorLog.Write("Error CalculatePeriodData - Drawdown/Runup StdDev - " + ex.Message)
@@ -2100,8 +2089,8 @@ Public Class ReportPeriodic
             End If
         Next
 
-        Dim meany As Double = y3sum / CDbl(npds)
-        Dim meanx As Double = sumy / CDbl(npds)
+        Dim meany As Double = y3sum / npds
+        Dim meanx As Double = sumy / npds
         Dim sum2 As Double = 0.0
         Dim sum3 As Double = 0.0
         idx = 0
@@ -3231,7 +3220,7 @@ Public Class ReportPeriodic
                     If bLastPeriod = False Then tmp2 = firstOfNextYear
                     ' (tmp2 - tmp1).Days counts whole days only, so the time of day on the bar
                     ' dates does not add a partial day.
-                    tmpratio = CDbl((tmp2 - tmp1).Days + 1) / CDbl(periodLen)
+                    tmpratio = ((tmp2 - tmp1).Days + 1) / periodLen
                 Case pmStruct.Data.PeriodType.Monthly
                     Dim firstOfMonth As New DateTime(startdt.Year, startdt.Month, 1)
                     ' Despite its name, firstOfNextMonth holds the last day of the month, so
@@ -3243,7 +3232,7 @@ Public Class ReportPeriodic
                     If bFirstPeriod = False Then tmp1 = firstOfMonth
                     Dim tmp2 As DateTime = enddt
                     If bLastPeriod = False Then tmp2 = firstOfNextMonth
-                    tmpratio = CDbl((tmp2 - tmp1).Days + 1) / CDbl(periodLen)
+                    tmpratio = ((tmp2 - tmp1).Days + 1) / periodLen
                 Case pmStruct.Data.PeriodType.Weekly
                     Dim dayLow = 0   'DayOfWeek
                     Dim dayHigh = 6
@@ -3254,7 +3243,7 @@ Public Class ReportPeriodic
                     If bFirstPeriod = False Then tmp1 = dayLow
                     Dim tmp2 As Integer = enddt.DayOfWeek
                     If bLastPeriod = False Then tmp2 = dayHigh
-                    tmpratio = CDbl(tmp2 - tmp1 + 1) / 7.0
+                    tmpratio = (tmp2 - tmp1 + 1) / 7.0
                 Case Else
             End Select
             ' The ratio is clamped to at most 1. A zero or negative result, such as an end day

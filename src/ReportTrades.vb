@@ -456,10 +456,8 @@ Public Class ReportTrades
 
 	' Number of losing trades
 	Public Function CalcNumLosingTrades(Optional ByVal InstrumentId As Integer = -1) As Double
-		Dim NumLoseTrades As Double = 0
 		' Returned as Double although it is a count.
-		NumLoseTrades = TradeIndicesToCount(TradeTypeWinLose.Lose, InstrumentId).Count
-		Return NumLoseTrades
+		Return TradeIndicesToCount(TradeTypeWinLose.Lose, InstrumentId).Count
 	End Function
 
 	' Max loss
@@ -521,7 +519,7 @@ Public Class ReportTrades
 		Dim MaxWin As Double = Double.MinValue
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Win, InstrumentId)
-			Dim itmp As Trade = CType(Trades(i), Trade)
+			Dim itmp As Trade = Trades(i)
 			If itmp.PercentProfit > MaxWin Then MaxWin = itmp.PercentProfit
 		Next
 
@@ -1035,7 +1033,6 @@ Public Class ReportTrades
 				Case Else
 			End Select
 		Catch ex As Exception
-			Dim strMsg As String = ex.Message
 		End Try
 	End Function
 
