@@ -702,15 +702,15 @@ Public Class ReportPeriodic
 
         For i = 0 To eq.Length - 1
 
-            Dim date0 As DateTime = eq(i).BarDate
-            Dim equity1 As Double = eq(i).Equity
+            Dim barDate As DateTime = eq(i).BarDate
+            Dim barEquity As Double = eq(i).Equity
 
             ' Boundaries are found by comparing each bar's date with the previous bar's date
             ' (currDate). The year is tested before the month because a gap of exactly twelve
             ' months keeps the same month number. A year change closes the year, month and day
             ' together. A month change closes the month and day, and a day change closes only the
             ' day.
-            If (currDate.Year <> date0.Year) Then
+            If (currDate.Year <> barDate.Year) Then
                 '---end current year/month/day
                 mAnnualData.Add(New EquityPeriod(pmStruct.Data.PeriodType.Annual, annualStart, currDate, annualChg, baseEquity,
                                                  annualStartEquity, annualLow, bFirstAnnual, False))
@@ -721,7 +721,7 @@ Public Class ReportPeriodic
                                                 bFirstDaily, False))
                 '---start new year/month/day
                 '---daily
-                dailyStart = date0
+                dailyStart = barDate
                 bFirstDaily = False
                 dailyChg = 0.0
                 dailyPrevStart = 1.0
@@ -732,7 +732,7 @@ Public Class ReportPeriodic
                 dailyStartEquity = prevEquity
                 dailyLow = Double.MaxValue
                 '---monthly
-                monthlyStart = date0
+                monthlyStart = barDate
                 bFirstMonthly = False
                 monthlyChg = 0.0
                 monthlyPrevStart = 1.0
@@ -741,13 +741,13 @@ Public Class ReportPeriodic
                 monthlyLow = Double.MaxValue
                 '---annual
                 bFirstAnnual = False
-                annualStart = date0
+                annualStart = barDate
                 annualChg = 0.0
                 annualPrevStart = 1.0
                 annualPrevStartFixed = 1.0
                 annualStartEquity = prevEquity
                 annualLow = Double.MaxValue
-            ElseIf currDate.Month <> date0.Month Then
+            ElseIf currDate.Month <> barDate.Month Then
 
                 'record monthly info for easy lookup later
                 mMonthlyData.Add(New EquityPeriod(pmStruct.Data.PeriodType.Monthly, monthlyStart, currDate, monthlyChg, baseEquity,
@@ -757,7 +757,7 @@ Public Class ReportPeriodic
 
                 '---start new month
                 '---daily
-                dailyStart = date0
+                dailyStart = barDate
                 bFirstDaily = False
                 dailyChg = 0.0
                 dailyPrevStart = 1.0
@@ -765,21 +765,21 @@ Public Class ReportPeriodic
                 dailyStartEquity = prevEquity
                 dailyLow = Double.MaxValue
                 '---monthly
-                monthlyStart = date0
+                monthlyStart = barDate
                 bFirstMonthly = False
                 monthlyChg = 0.0
                 monthlyPrevStart = 1.0
                 monthlyPrevStartFixed = 1.0
                 monthlyStartEquity = prevEquity
                 monthlyLow = Double.MaxValue
-            ElseIf currDate.Day <> date0.Day Then
+            ElseIf currDate.Day <> barDate.Day Then
 
                 '---end day
                 mDailyData.Add(New EquityPeriod(pmStruct.Data.PeriodType.Daily, dailyStart, currDate, dailyChg, baseEquity, dailyStartEquity, dailyLow,
                                                bFirstDaily, False))
                 '---start new day
                 '---daily
-                dailyStart = date0
+                dailyStart = barDate
                 bFirstDaily = False
                 dailyChg = 0.0
                 dailyPrevStart = 1.0
@@ -794,12 +794,12 @@ Public Class ReportPeriodic
             ' example, Friday (5) followed by Monday (1) closes the week, and Monday followed by
             ' the next Monday is caught by the seven-day test. This test runs on its own after the
             ' calendar checks and compares against the previous bar's date.
-            If date0.DayOfWeek < currDate.DayOfWeek Or (date0.Subtract(currDate).Days >= 7) Then
+            If barDate.DayOfWeek < currDate.DayOfWeek Or (barDate.Subtract(currDate).Days >= 7) Then
                 '---record weekly info for easy lookup later
                 mWeeklyData.Add(New EquityPeriod(pmStruct.Data.PeriodType.Weekly, weeklyStart, currDate, weeklyChg, baseEquity,
                                                weeklyStartEquity, weeklyLow, bFirstWeekly, False))
                 '--start new week
-                weeklyStart = date0
+                weeklyStart = barDate
                 bFirstWeekly = False
                 weeklyChg = 0.0
                 weeklyPrevStart = 1.0
@@ -825,13 +825,13 @@ Public Class ReportPeriodic
             weeklyPrevStartFixed *= dChg / baseEquity + 1.0
 
             '---record lows
-            If equity1 < monthlyLow Then monthlyLow = equity1
-            If equity1 < annualLow Then annualLow = equity1
-            If equity1 < dailyLow Then dailyLow = equity1
-            If equity1 < weeklyLow Then weeklyLow = equity1
+            If barEquity < monthlyLow Then monthlyLow = barEquity
+            If barEquity < annualLow Then annualLow = barEquity
+            If barEquity < dailyLow Then dailyLow = barEquity
+            If barEquity < weeklyLow Then weeklyLow = barEquity
 
-            currDate = date0
-            prevEquity = equity1
+            currDate = barDate
+            prevEquity = barEquity
         Next
 
         '---update data
@@ -1810,7 +1810,7 @@ Public Class ReportPeriodic
             pmError.PexErrorLog.WriteTabbedData(vals, runupdrawdownFile)
         End If
 
-        Dim DDPctFixed = 0.0
+        Dim RUPctFixed = 0.0
 
         Try
             If bWriteDebugInfo Then
@@ -1831,15 +1831,15 @@ Public Class ReportPeriodic
                         mPR.MaxEquityPctRunupDate = mRU(i).EndDate
                     End If
 
-                    DDPctFixed = mRU(i).Amount / mInitialCapital
-                    If DDPctFixed > mPR.MaxFixedEquityPctRunup Then
-                        mPR.MaxFixedEquityPctRunup = DDPctFixed
+                    RUPctFixed = mRU(i).Amount / mInitialCapital
+                    If RUPctFixed > mPR.MaxFixedEquityPctRunup Then
+                        mPR.MaxFixedEquityPctRunup = RUPctFixed
                         mPR.MaxFixedEquityPctRunupDate = mRU(i).EndDate
                     End If
 
                     mPR.AvgEquityRunup += mRU(i).Amount
                     mPR.AvgEquityPctRunup += mRU(i).PctChange
-                    mPR.AvgFixedEquityPctRunup += DDPctFixed
+                    mPR.AvgFixedEquityPctRunup += RUPctFixed
 
                     If bWriteDebugInfo Then
                         vals.Clear()
@@ -1851,7 +1851,7 @@ Public Class ReportPeriodic
                         vals.Add(mPR.MaxEquityRunup.ToString("#0.000000000"))
                         vals.Add(mRU(i).PctChange.ToString("#0.000000000"))
                         vals.Add(mPR.MaxEquityPctRunup.ToString("#0.000000000"))
-                        vals.Add(DDPctFixed.ToString("#0.000000000"))
+                        vals.Add(RUPctFixed.ToString("#0.000000000"))
                         vals.Add(mPR.MaxFixedEquityPctRunup.ToString("#0.000000000"))
                         vals.Add(mRU(i).TimeToRecovery.TotalDays.ToString("#0"))
                         vals.Add(mRU(i).TimeToNewPeak.TotalDays.ToString("#0"))
@@ -1878,8 +1878,8 @@ Public Class ReportPeriodic
                 For i = 0 To mRU.Length - 1
                     mPR.StdDevEquityRunup += System.Math.Pow(mRU(i).Amount - mPR.AvgEquityRunup, 2)
                     mPR.StdDevEquityPctRunup += System.Math.Pow(mRU(i).PctChange - mPR.AvgEquityPctRunup, 2)
-                    DDPctFixed = If(mInitialCapital <> 0, mRU(i).Amount / mInitialCapital, 0.0R)
-                    mPR.StdDevFixedEquityPctRunup += System.Math.Pow(DDPctFixed - mPR.AvgFixedEquityPctRunup, 2)
+                    RUPctFixed = If(mInitialCapital <> 0, mRU(i).Amount / mInitialCapital, 0.0R)
+                    mPR.StdDevFixedEquityPctRunup += System.Math.Pow(RUPctFixed - mPR.AvgFixedEquityPctRunup, 2)
                 Next
                 ' With exactly one run-up, the sum of squared deviations (0) is kept rather than
                 ' divided by zero.
@@ -1923,7 +1923,7 @@ Public Class ReportPeriodic
 
         Dim filename = "KRatio" + sPeriod + ".txt"
         Dim vals = New List(Of String)
-        Dim sumY1(npds - 1) As Double
+        Dim residuals(npds - 1) As Double
 
         If bWriteDebugInfo Then
             pmError.PexErrorLog.ClearLog(Nothing, filename)
@@ -1944,28 +1944,28 @@ Public Class ReportPeriodic
             Next
         End If
 
-        Dim y3sum = (1 + npds) * npds / 2
-        Dim sumy = 0.0
+        Dim sumPeriodNums = (1 + npds) * npds / 2
+        Dim sumEquity = 0.0
         For i As Integer = 0 To npds - 1
-            sumy += per(i).Equity
+            sumEquity += per(i).Equity
         Next
 
-        ' Despite the names, meany is the mean period number and meanx is the mean equity. For
-        ' example, with n = 4, y3sum is 10 and meany is 2.5.
-        Dim meany = y3sum / npds
-        Dim meanx = sumy / npds
+        ' The period numbers 1..n are x and the equities y. For example, with n = 4,
+        ' sumPeriodNums is 10 and meanPeriodNum is 2.5.
+        Dim meanPeriodNum = sumPeriodNums / npds
+        Dim meanEquity = sumEquity / npds
 
-        Dim sum2 = 0.0
-        Dim sum3 = 0.0
+        Dim sumCoDeviation = 0.0
+        Dim sumPeriodDevSq = 0.0
         For i As Integer = 0 To npds - 1
-            sum2 += (i + 1 - meany) * (per(i).Equity - meanx)
-            sum3 += (i + 1 - meany) ^ 2
+            sumCoDeviation += (i + 1 - meanPeriodNum) * (per(i).Equity - meanEquity)
+            sumPeriodDevSq += (i + 1 - meanPeriodNum) ^ 2
         Next
         ' Worked example: equity 100, 102, 106, 108 gives slope 14 / 5 = 2.8, intercept 97 and
         ' residuals 0.2, -0.6, 0.6, -0.2. The standard error is then sqrt(0.8 / 2) / sqrt(5) =
         ' 0.283, and K = 2.8 / (0.283 * 4) = 2.47.
-        Dim slope = sum2 / sum3
-        Dim C = meanx - slope * meany
+        Dim slope = sumCoDeviation / sumPeriodDevSq
+        Dim intercept = meanEquity - slope * meanPeriodNum
 
         If bWriteDebugInfo Then
             vals.Clear()
@@ -2001,21 +2001,21 @@ Public Class ReportPeriodic
         'regression line corresponding to each x data value, then
         'subtract these points from the y points to get the
         'residual, square the residuals and sum
-        Dim sum4 = 0.0
+        Dim sumResiduals = 0.0
         For i As Integer = 0 To npds - 1
             'get value on regression line
-            sumY1(i) = per(i).Equity - (slope * (i + 1) + C)
-            sum4 += sumY1(i)
+            residuals(i) = per(i).Equity - (slope * (i + 1) + intercept)
+            sumResiduals += residuals(i)
         Next
-        Dim meanY1 As Double = sum4 / npds
-        Dim sumYSq As Double = 0.0
+        Dim meanResidual As Double = sumResiduals / npds
+        Dim sumResidualDevSq As Double = 0.0
         For i As Integer = 0 To npds - 1
-            sumYSq += (sumY1(i) - meanY1) ^ 2
+            sumResidualDevSq += (residuals(i) - meanResidual) ^ 2
         Next
 
         ' The n - 2 divisor needs at least three periods, which the four-period minimum above
         ' ensures.
-        Dim stdErrSlope As Double = Math.Sqrt(sumYSq / (npds - 2)) / Math.Sqrt(sum3)
+        Dim stdErrSlope As Double = Math.Sqrt(sumResidualDevSq / (npds - 2)) / Math.Sqrt(sumPeriodDevSq)
 
         If stdErrSlope = 0.0 Then
             Return 0.0
@@ -2058,7 +2058,7 @@ Public Class ReportPeriodic
         Dim vals = New List(Of String)
 
         Dim idx As Integer = 0
-        Dim sumY1() As Double = New Double(npds - 1) {}
+        Dim residuals() As Double = New Double(npds - 1) {}
         If bWriteDebugInfo Then
             pmError.PexErrorLog.ClearLog(Nothing, filename)
             vals.Clear()
@@ -2081,29 +2081,29 @@ Public Class ReportPeriodic
             Next
         End If
 
-        Dim y3sum As Double = (1 + npds) * npds / 2.0R
-        Dim sumy As Double = 0.0
+        Dim sumPeriodNums As Double = (1 + npds) * npds / 2.0R
+        Dim sumEquity As Double = 0.0
         For i As Integer = 0 To per.Count - 1
             If (per(i).Change <> 0.0) Then
-                sumy += per(i).Equity
+                sumEquity += per(i).Equity
             End If
         Next
 
-        Dim meany As Double = y3sum / npds
-        Dim meanx As Double = sumy / npds
-        Dim sum2 As Double = 0.0
-        Dim sum3 As Double = 0.0
+        Dim meanPeriodNum As Double = sumPeriodNums / npds
+        Dim meanEquity As Double = sumEquity / npds
+        Dim sumCoDeviation As Double = 0.0
+        Dim sumPeriodDevSq As Double = 0.0
         idx = 0
         For i As Integer = 0 To per.Count - 1
             If (per(i).Change <> 0.0) Then
-                sum2 += (idx + 1 - meany) * (per(i).Equity - meanx)
-                sum3 += Math.Pow(idx + 1 - meany, 2.0R)
+                sumCoDeviation += (idx + 1 - meanPeriodNum) * (per(i).Equity - meanEquity)
+                sumPeriodDevSq += Math.Pow(idx + 1 - meanPeriodNum, 2.0R)
                 idx += 1
             End If
         Next
 
-        Dim slope = sum2 / sum3
-        Dim C = meanx - slope * meany
+        Dim slope = sumCoDeviation / sumPeriodDevSq
+        Dim intercept = meanEquity - slope * meanPeriodNum
 
         If bWriteDebugInfo Then
             vals.Clear()
@@ -2132,23 +2132,23 @@ Public Class ReportPeriodic
             pmError.PexErrorLog.WriteTabbedData(vals, filename)
         End If
 
-        Dim sum4 As Double = 0.0
+        Dim sumResiduals As Double = 0.0
         idx = 0
         For i As Integer = 0 To per.Count - 1
             If (per(i).Change <> 0.0) Then
-                sumY1(idx) = per(i).Equity - (slope * (idx + 1) + C)
-                sum4 += sumY1(idx)
+                residuals(idx) = per(i).Equity - (slope * (idx + 1) + intercept)
+                sumResiduals += residuals(idx)
                 idx += 1
             End If
         Next
 
-        Dim meanY1 As Double = sum4 / npds
-        Dim sumYSq As Double = 0.0
+        Dim meanResidual As Double = sumResiduals / npds
+        Dim sumResidualDevSq As Double = 0.0
         For i As Integer = 0 To npds - 1
-            sumYSq += Math.Pow(sumY1(i) - meanY1, 2.0R)
+            sumResidualDevSq += Math.Pow(residuals(i) - meanResidual, 2.0R)
         Next
 
-        Dim stdErrSlope As Double = Math.Sqrt(sumYSq / (npds - 2)) / Math.Sqrt(sum3)
+        Dim stdErrSlope As Double = Math.Sqrt(sumResidualDevSq / (npds - 2)) / Math.Sqrt(sumPeriodDevSq)
         If stdErrSlope = 0.0 Then
             Return 0.0
         End If
@@ -2523,11 +2523,11 @@ Public Class ReportPeriodic
 
             '---calculate standard deviation
             Dim avgRetPct As Double = retPctSum / lookback
-            Dim sumSqr1 As Double = 0.0R
+            Dim sumSqr As Double = 0.0R
             For j As Integer = 0 To lookback - 1
-                sumSqr1 += Math.Pow(retPct(j) - avgRetPct, 2.0R)
+                sumSqr += Math.Pow(retPct(j) - avgRetPct, 2.0R)
             Next
-            Dim stdDevRetPct As Double = Math.Sqrt(sumSqr1 / (lookback - 1))
+            Dim stdDevRetPct As Double = Math.Sqrt(sumSqr / (lookback - 1))
 
             '---calculate geometric compounded rate of return
             Dim rtRatio As Double = 0.0R
@@ -3206,51 +3206,50 @@ Public Class ReportPeriodic
         ''' 0.333. Daily periods always get 1.0.
         ''' </summary>
         Private Function CalcProRateRatio(ByVal period As pmStruct.Data.PeriodType, ByVal startdt As DateTime, ByVal enddt As DateTime, ByVal bFirstPeriod As Boolean, ByVal bLastPeriod As Boolean) As Double
-            Dim tmpratio = 1.0R
+            Dim ratio = 1.0R
             Select Case period
                 Case pmStruct.Data.PeriodType.Annual
                     Dim firstOfYear As New DateTime(startdt.Year, 1, 1)
-                    ' Despite its name, firstOfNextYear holds the last day of the year, so
-                    ' periodLen is 365 or 366.
-                    Dim firstOfNextYear = firstOfYear.AddYears(1).AddDays(-1)
-                    Dim periodLen As Integer = ((firstOfNextYear - firstOfYear).Days + 1)
-                    Dim tmp1 As DateTime = startdt
-                    If bFirstPeriod = False Then tmp1 = firstOfYear
-                    Dim tmp2 As DateTime = enddt
-                    If bLastPeriod = False Then tmp2 = firstOfNextYear
-                    ' (tmp2 - tmp1).Days counts whole days only, so the time of day on the bar
-                    ' dates does not add a partial day.
-                    tmpratio = ((tmp2 - tmp1).Days + 1) / periodLen
+                    ' lastOfYear is the last day of the year, so periodLen is 365 or 366.
+                    Dim lastOfYear = firstOfYear.AddYears(1).AddDays(-1)
+                    Dim periodLen As Integer = ((lastOfYear - firstOfYear).Days + 1)
+                    Dim fromDate As DateTime = startdt
+                    If bFirstPeriod = False Then fromDate = firstOfYear
+                    Dim toDate As DateTime = enddt
+                    If bLastPeriod = False Then toDate = lastOfYear
+                    ' (toDate - fromDate).Days counts whole days only, so the time of day on the
+                    ' bar dates does not add a partial day.
+                    ratio = ((toDate - fromDate).Days + 1) / periodLen
                 Case pmStruct.Data.PeriodType.Monthly
                     Dim firstOfMonth As New DateTime(startdt.Year, startdt.Month, 1)
-                    ' Despite its name, firstOfNextMonth holds the last day of the month, so
-                    ' periodLen is the number of days in the month (28 to 31). A period that is
-                    ' not the last is taken to run to that day.
-                    Dim firstOfNextMonth = firstOfMonth.AddMonths(1).AddDays(-1)
-                    Dim periodLen As Integer = ((firstOfNextMonth - firstOfMonth).Days + 1)
-                    Dim tmp1 As DateTime = startdt
-                    If bFirstPeriod = False Then tmp1 = firstOfMonth
-                    Dim tmp2 As DateTime = enddt
-                    If bLastPeriod = False Then tmp2 = firstOfNextMonth
-                    tmpratio = ((tmp2 - tmp1).Days + 1) / periodLen
+                    ' lastOfMonth is the last day of the month, so periodLen is the number of days
+                    ' in the month (28 to 31). A period that is not the last is taken to run to
+                    ' that day.
+                    Dim lastOfMonth = firstOfMonth.AddMonths(1).AddDays(-1)
+                    Dim periodLen As Integer = ((lastOfMonth - firstOfMonth).Days + 1)
+                    Dim fromDate As DateTime = startdt
+                    If bFirstPeriod = False Then fromDate = firstOfMonth
+                    Dim toDate As DateTime = enddt
+                    If bLastPeriod = False Then toDate = lastOfMonth
+                    ratio = ((toDate - fromDate).Days + 1) / periodLen
                 Case pmStruct.Data.PeriodType.Weekly
                     Dim dayLow = 0   'DayOfWeek
                     Dim dayHigh = 6
                     ' Weekly coverage counts weekdays from 0 (Sunday) to 6 (Saturday). For
                     ' example, a first week that starts on a Wednesday (3) gives (6 - 3 + 1) / 7 =
                     ' 0.571.
-                    Dim tmp1 As Integer = startdt.DayOfWeek
-                    If bFirstPeriod = False Then tmp1 = dayLow
-                    Dim tmp2 As Integer = enddt.DayOfWeek
-                    If bLastPeriod = False Then tmp2 = dayHigh
-                    tmpratio = (tmp2 - tmp1 + 1) / 7.0
+                    Dim fromWeekday As Integer = startdt.DayOfWeek
+                    If bFirstPeriod = False Then fromWeekday = dayLow
+                    Dim toWeekday As Integer = enddt.DayOfWeek
+                    If bLastPeriod = False Then toWeekday = dayHigh
+                    ratio = (toWeekday - fromWeekday + 1) / 7.0
                 Case Else
             End Select
             ' The ratio is clamped to at most 1. A zero or negative result, such as an end day
             ' before the start day, becomes 1 rather than 0.
-            If tmpratio > 1.0 Then tmpratio = 1.0
-            If tmpratio <= 0.0 Then tmpratio = 1.0
-            Return tmpratio
+            If ratio > 1.0 Then ratio = 1.0
+            If ratio <= 0.0 Then ratio = 1.0
+            Return ratio
         End Function
 
     End Class

@@ -467,8 +467,8 @@ Public Class ReportTrades
 		Dim MaxLoss As Double = Double.MaxValue
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Lose, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			If itmp.Profit < MaxLoss Then MaxLoss = itmp.Profit
+			Dim trd As Trade = Trades(i)
+			If trd.Profit < MaxLoss Then MaxLoss = trd.Profit
 		Next
 
 		If MaxLoss = Double.MaxValue Then
@@ -485,8 +485,8 @@ Public Class ReportTrades
 		Dim MaxLoss As Double = Double.MaxValue
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Lose, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			If itmp.PercentProfit < MaxLoss Then MaxLoss = itmp.PercentProfit
+			Dim trd As Trade = Trades(i)
+			If trd.PercentProfit < MaxLoss Then MaxLoss = trd.PercentProfit
 		Next
 
 		If MaxLoss = Double.MaxValue Then
@@ -503,8 +503,8 @@ Public Class ReportTrades
 		Dim MaxWin As Double = Double.MinValue
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Win, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			If itmp.Profit > MaxWin Then MaxWin = itmp.Profit
+			Dim trd As Trade = Trades(i)
+			If trd.Profit > MaxWin Then MaxWin = trd.Profit
 		Next
 
 		If MaxWin = Double.MinValue Then
@@ -519,8 +519,8 @@ Public Class ReportTrades
 		Dim MaxWin As Double = Double.MinValue
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Win, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			If itmp.PercentProfit > MaxWin Then MaxWin = itmp.PercentProfit
+			Dim trd As Trade = Trades(i)
+			If trd.PercentProfit > MaxWin Then MaxWin = trd.PercentProfit
 		Next
 
 		If MaxWin = Double.MinValue Then
@@ -534,8 +534,8 @@ Public Class ReportTrades
 	Public Function CalcNetProfit(Optional ByVal InstrumentId As Integer = -1) As Double
 		Dim netProfit As Double = 0D
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			netProfit += itmp.Profit
+			Dim trd As Trade = Trades(i)
+			netProfit += trd.Profit
 		Next
 
 		Return netProfit
@@ -554,8 +554,8 @@ Public Class ReportTrades
 	Public Function CalcGrossLoss(Optional ByVal InstrumentId As Integer = -1) As Double
 		Dim totLoss As Double = 0
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Lose, InstrumentId)
-			Dim itmp As Trade = Trades(i)
-			totLoss += itmp.Profit
+			Dim trd As Trade = Trades(i)
+			totLoss += trd.Profit
 		Next
 		Return totLoss
 	End Function
@@ -564,8 +564,8 @@ Public Class ReportTrades
 	Public Function CalcGrossProfit(Optional ByVal InstrumentId As Integer = -1) As Double
 		Dim totProf As Double = 0
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.Win, InstrumentId)
-			Dim itmp As Trade = Me(i)
-			totProf += itmp.Profit
+			Dim trd As Trade = Me(i)
+			totProf += trd.Profit
 		Next
 		Return totProf
 	End Function
@@ -601,7 +601,7 @@ Public Class ReportTrades
 
 		Dim Count As Integer = 0
 		Dim ssumPct As Double = 0
-		Dim sumPct As Double
+		Dim meanPct As Double
 
 		Dim netPctProfits As ArrayList = New ArrayList()
 		For Each i As Integer In TradeIndicesToCount(typ, instid)
@@ -612,10 +612,10 @@ Public Class ReportTrades
 		If Count = 0 Then
 			Return 0D
 		Else
-			sumPct = ssumPct / Count
+			meanPct = ssumPct / Count
 			ssumPct = 0
 			For i As Integer = 0 To Count - 1
-				ssumPct += (CDbl(netPctProfits(i)) - sumPct) ^ 2
+				ssumPct += (CDbl(netPctProfits(i)) - meanPct) ^ 2
 			Next
 			ssumPct = ssumPct / Count
 			Return (Math.Sqrt(ssumPct))
@@ -630,7 +630,7 @@ Public Class ReportTrades
 		' result of 0.2.
 		Dim Count As Double = 0
 		Dim ssumEff As Double = 0
-		Dim sumOfEff As Double = 0
+		Dim meanEff As Double = 0
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 			Dim eff As Double = Me(i).Efficiency
@@ -643,13 +643,13 @@ Public Class ReportTrades
 		If (Count = 0D) Then
 			Return 0D
 		Else
-			sumOfEff = ssumEff / Count
+			meanEff = ssumEff / Count
 			ssumEff = 0D
 
 			For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 				Dim eff As Double = Trades(i).Efficiency
 				If Not Double.IsNaN(eff) AndAlso Not Double.IsInfinity(eff) Then
-					ssumEff += (eff - sumOfEff) ^ 2
+					ssumEff += (eff - meanEff) ^ 2
 				End If
 			Next
 
@@ -664,7 +664,7 @@ Public Class ReportTrades
 		' efficiency.
 		Dim Count As Double = 0
 		Dim ssumEff As Double = 0
-		Dim sumOfEff As Double = 0
+		Dim meanEff As Double = 0
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 			Dim eff As Double = Me(i).EntryEfficiency
@@ -677,13 +677,13 @@ Public Class ReportTrades
 		If (Count = 0D) Then
 			Return 0D
 		Else
-			sumOfEff = ssumEff / Count
+			meanEff = ssumEff / Count
 			ssumEff = 0D
 
 			For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 				Dim eff As Double = Trades(i).EntryEfficiency
 				If Not Double.IsNaN(eff) AndAlso Not Double.IsInfinity(eff) Then
-					ssumEff += (eff - sumOfEff) ^ 2
+					ssumEff += (eff - meanEff) ^ 2
 				End If
 			Next
 
@@ -698,7 +698,7 @@ Public Class ReportTrades
 		' efficiency.
 		Dim Count As Double = 0
 		Dim ssumEff As Double = 0
-		Dim sumOfEff As Double = 0
+		Dim meanEff As Double = 0
 
 		For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 			Dim eff As Double = Me(i).ExitEfficiency
@@ -711,13 +711,13 @@ Public Class ReportTrades
 		If (Count = 0D) Then
 			Return 0D
 		Else
-			sumOfEff = ssumEff / Count
+			meanEff = ssumEff / Count
 			ssumEff = 0D
 
 			For Each i As Integer In TradeIndicesToCount(TradeTypeWinLose.All, InstrumentId)
 				Dim eff As Double = Trades(i).ExitEfficiency
 				If Not Double.IsNaN(eff) AndAlso Not Double.IsInfinity(eff) Then
-					ssumEff += (eff - sumOfEff) ^ 2
+					ssumEff += (eff - meanEff) ^ 2
 				End If
 			Next
 
