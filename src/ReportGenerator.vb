@@ -209,7 +209,7 @@ Public Class ReportGenerator
 	Private Function SettingValue(ByVal valName As String) As Double
 		' Single quotes are doubled for DataTable filter syntax. Anything other than exactly
 		' one match returns 0.
-		Dim foundRows() As DataRow = mSettingsTable.Select("Name='" & Replace(valName, "'", "''") & "'")
+		Dim foundRows() As DataRow = mSettingsTable.Select(SETTINGS_COL_NAME & "='" & Replace(valName, "'", "''") & "'")
 
 		If IsNothing(foundRows) OrElse foundRows.Length <> 1 Then
 			Return 0.0#
@@ -249,7 +249,7 @@ Public Class ReportGenerator
 	End Function
 
 	Private Function SettingStrValue(ByVal valName As String) As String
-		Dim foundRows() As DataRow = mSettingsTable.Select("Name='" & Replace(valName, "'", "''") & "'")
+		Dim foundRows() As DataRow = mSettingsTable.Select(SETTINGS_COL_NAME & "='" & Replace(valName, "'", "''") & "'")
 
 		If IsNothing(foundRows) OrElse foundRows.Length <> 1 Then
 			Return String.Empty

@@ -203,13 +203,13 @@ Public Class ReportPeriodic
 
         For i As Integer = 0 To num - 1
             dr = eqCurve.Rows(i)
-            mEQ(i).BarDate = dr.Item("EquityDate")
-            mEQ(i).Equity = dr.Item("Equity")
-            chg = CDbl(dr.Item("AmtChg"))
+            mEQ(i).BarDate = dr.Item(ReportEquityBased.EQ_DATE)
+            mEQ(i).Equity = dr.Item(ReportEquityBased.EQ_EQUITY)
+            chg = CDbl(dr.Item(ReportEquityBased.EQ_AMTCHG))
             ' The first row's Change is its own AmtChg, because cumChg starts at 0.
             mEQ(i).Change = chg - cumChg
             cumChg = chg
-            mEQ(i).PctChange = dr.Item("PctChg")
+            mEQ(i).PctChange = dr.Item(ReportEquityBased.EQ_PCTCHG)
         Next
     End Sub
 

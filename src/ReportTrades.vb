@@ -294,8 +294,8 @@ Public Class ReportTrades
 		For Each dr As DataRow In positionTable.Rows
 			Dim instID As Integer = dr(TRD_INSTID)
 			If InstrumentId < 0 OrElse InstrumentId = instID Then
-				If CBool(dr("IsOpen")) Then
-					Dim profit As Double = dr("OpenProfit")
+				If CBool(dr(ReportEquityBased.POS_ISOPEN)) Then
+					Dim profit As Double = dr(ReportEquityBased.POS_OPENAMT)
 					' Only positive open profits add to the gross figure; losing positions go
 					' to CalcOpenPosGrossLoss.
 					If profit > 0 Then dblOpenPosProfit += profit
@@ -311,8 +311,8 @@ Public Class ReportTrades
 		For Each dr As DataRow In positionTable.Rows
 			Dim instID As Integer = dr(TRD_INSTID)
 			If InstrumentId < 0 OrElse InstrumentId = instID Then
-				If CBool(dr("IsOpen")) Then
-					Dim profit As Double = dr("OpenProfit")
+				If CBool(dr(ReportEquityBased.POS_ISOPEN)) Then
+					Dim profit As Double = dr(ReportEquityBased.POS_OPENAMT)
 					' Only negative open profits are summed, so the result is zero or
 					' negative.
 					If profit < 0 Then dblOpenPosLoss += profit
@@ -328,7 +328,7 @@ Public Class ReportTrades
 		For Each dr As DataRow In positionTable.Rows
 			Dim instID As Integer = dr(TRD_INSTID)
 			If InstrumentId < 0 OrElse InstrumentId = instID Then
-				If CBool(dr("IsOpen")) Then dblOpenPosProfit += CDbl(dr("OpenProfit"))
+				If CBool(dr(ReportEquityBased.POS_ISOPEN)) Then dblOpenPosProfit += CDbl(dr(ReportEquityBased.POS_OPENAMT))
 			End If
 		Next
 		Return dblOpenPosProfit
