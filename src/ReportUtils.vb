@@ -46,8 +46,8 @@ Public MustInherit Class DataTableCollection
 			Return New TimeSpan(0)
 		Else
 			Try
-				Dim nanosecs As Long = CLng(CDbl(dr(f)))
-				Return New TimeSpan(nanosecs)
+				Dim ticks As Long = CLng(CDbl(dr(f)))
+				Return New TimeSpan(ticks)
 			Catch ex As Exception
 				Return New TimeSpan(0)
 			End Try
