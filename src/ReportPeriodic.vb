@@ -1950,8 +1950,7 @@ Public Class ReportPeriodic
             sumEquity += per(i).Equity
         Next
 
-        ' The period numbers 1..n are x and the equities y. For example, with n = 4,
-        ' sumPeriodNums is 10 and meanPeriodNum is 2.5.
+        ' For example, with n = 4, sumPeriodNums is 10 and meanPeriodNum is 2.5.
         Dim meanPeriodNum = sumPeriodNums / npds
         Dim meanEquity = sumEquity / npds
 
